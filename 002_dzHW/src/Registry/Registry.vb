@@ -56,7 +56,7 @@ Public Class Registry
       (ByVal hKey As UInt32, _
        ByVal lpSubKey As String, _
        ByVal lpReserved As Int32, _
-       ByVal lpClass As String, _
+       <MarshalAs(UnmanagedType.LPStr)> ByVal lpClass As String, _
        ByVal dwOptions As RegOptions, _
        ByVal samDesired As Int32, _
        ByVal lpSecurityAttributes As IntPtr, _
@@ -70,7 +70,7 @@ Public Class Registry
     Private Declare Function RegEnumKeyEx Lib "coredll.dll" Alias "RegEnumKeyEx" _
      (ByVal hKey As UInt32, _
       ByVal iIndex As Int32, _
-      ByVal sKeyName() As Char, _
+      <Out()> ByVal sKeyName() As Char, _
       ByRef iKeyNameLen As Int32, _
       ByVal iReservedZero As Int32, _
       ByVal sClassName() As Byte, _
@@ -80,7 +80,7 @@ Public Class Registry
     Private Declare Function RegEnumValue Lib "coredll.dll" Alias "RegEnumValue" _
      (ByVal hKey As UInt32, _
       ByVal iIndex As Int32, _
-      ByVal sValueName() As Char, _
+      <Out()> ByVal sValueName() As Char, _
       ByRef iValueNameLen As Int32, _
       ByVal iReservedZero As Int32, _
       ByVal iTypeZero As Int32, _

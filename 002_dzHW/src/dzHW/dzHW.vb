@@ -148,7 +148,7 @@ Public Class dzHW
     '''  DLL. This parameter can be "NULL" to get the module handle for the 
     '''  calling process. This string can not be longer than MAX_PATH TCHARs.</param>
     ''' <returns>Returns the module handle for the specified module if successful, or NULL otherwise.</returns>
-    Private Declare Function dzGetModuleHandle Lib "coredll.dll" Alias "GetModuleHandle" (ByVal lpModuleName As String) As IntPtr
+    Private Declare Function dzGetModuleHandle Lib "coredll.dll" Alias "GetModuleHandle" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpModuleName As String) As IntPtr
 
     ''' <summary>
     ''' The GetActiveWindow function retrieves the active window associated 
@@ -355,7 +355,7 @@ Public Class dzHW
     ''' <returns>If the function succeeds, the return value is the handle to the 
     ''' window that has the specified class name and window name. If the 
     ''' function fails, the return value is NULL.</returns>
-    Private Declare Function FindWindow Lib "coredll.dll" Alias "FindWindow" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+    Private Declare Function FindWindow Lib "coredll.dll" Alias "FindWindow" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String) As IntPtr
 
     ''' <summary>
     ''' The SetForegroundWindow function puts the thread that created a window into the foreground and activates the window.

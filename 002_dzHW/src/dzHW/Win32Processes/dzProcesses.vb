@@ -241,7 +241,7 @@ Namespace dzHW.Win32Processes
                     ' An empty snapshot yields the single entry "0", because the Integer 0 is
                     ' converted to String.
                     ReDim Preserve GetProcess(0)
-                    GetProcess(0) = 0
+                    GetProcess.SetValue("0", 0)
                     Return GetProcess
 
                 End If
@@ -253,7 +253,7 @@ Namespace dzHW.Win32Processes
                     ReDim Preserve GetProcess(counter)
                     pe = New dzPROCESSENTRY32(pData)
 
-                    GetProcess(counter) = pe.Name
+                    GetProcess.SetValue(pe.Name, counter)
 
                     counter = counter + 1
 

@@ -1,11 +1,14 @@
 Public Class WindowTests
-    Private Shared Sub Pump(ByVal ms As Integer)
-        Dim until As Date = Now.AddMilliseconds(ms)
+    ' Runs the message loop until the condition holds, five seconds at most.
+    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+        Dim until As Date = Now.AddSeconds(5)
         While Now < until
             Application.DoEvents()
+            If condition() Then Return True
             Threading.Thread.Sleep(10)
         End While
-    End Sub
+        Return False
+    End Function
 
     <Fact>
     Public Sub FindReadChangeMoveHideRaiseWalkAndClose()
@@ -14,10 +17,9 @@ Public Class WindowTests
         Dim closed As Boolean = False
         AddHandler frm.FormClosed, Sub(s, e) closed = True
         frm.Show()
-        Pump(300)
         Dim hw As New dzHW.dzHW()
+        Assert.True(WaitFor(Function() hw.IsWindowVisible(hw.GetWindowHandle("NULL", title))))
         Dim h As Integer = hw.GetWindowHandle("NULL", title)
-        Assert.NotEqual(0, h)
         Assert.Equal(title, hw.GetWindowText(h, 256))
         Assert.Equal(title.Substring(0, 9), hw.GetWindowText(h, 10))
         Dim cls As String = hw.GetClassName(h, 256)
@@ -25,7 +27,6 @@ Public Class WindowTests
         Assert.Equal(h, hw.GetWindowHandle(cls, title))
         Assert.Equal(0, hw.GetWindowHandle("NULL", title & "x"))
         Assert.True(hw.IsWindow(h))
-        Assert.True(hw.IsWindowVisible(h))
         Assert.Equal(0, hw.GetParent(h))
 
         Assert.NotEqual("0", hw.SetWindowText(h, "renamed " & title))
@@ -33,18 +34,15 @@ Public Class WindowTests
         hw.SetWindowText(h, title)
 
         Assert.NotEqual(0, hw.SetWindowPos(h, 0, 70, 80, 220, 160, 0))
-        Pump(200)
-        Dim r As Integer() = hw.GetWindowRect(h)
-        Assert.Equal(New Integer() {70, 80, 290, 240, 0}, r)
+        Assert.True(WaitFor(Function() hw.GetWindowRect(h)(0) = 70))
+        Assert.Equal(New Integer() {70, 80, 290, 240, 0}, hw.GetWindowRect(h))
         Dim child As Integer = hw.GetWindowChild(h)
         Assert.Equal(h, hw.GetParent(child))
 
         Assert.NotEqual(0, hw.ShowWindow(h, 0))
-        Pump(100)
-        Assert.False(hw.IsWindowVisible(h))
+        Assert.True(WaitFor(Function() Not hw.IsWindowVisible(h)))
         Assert.NotEqual(0, hw.ShowWindow(h, 5))
-        Pump(100)
-        Assert.True(hw.IsWindowVisible(h))
+        Assert.True(WaitFor(Function() hw.IsWindowVisible(h)))
         Assert.True(hw.BringWindowToFront(title))
         Assert.False(hw.BringWindowToFront(title & "x"))
         Assert.False(hw.BringWindowToFrontC("no such class here"))
@@ -66,8 +64,7 @@ Public Class WindowTests
 
         Assert.False(hw.PostMessageToWindow(title, &H10 + 1, 0, 0))
         Assert.True(hw.PostMessageToWindow(title, &H10, 0, 0))
-        Pump(500)
-        Assert.True(closed)
+        Assert.True(WaitFor(Function() closed))
         Assert.False(hw.PostMessageToWindowC("no such class here", &H10, 0, 0))
         Assert.False(hw.IsWindow(0))
     End Sub

@@ -149,9 +149,9 @@ using System;
 				
 				// A CodeBase beginning with a file scheme is stripped to a plain path. Outside
 				// Windows CE this also switches to desktop mode (cPPC "false").
-				if (b4pdir.StartsWith(@"file:\"))
+				if (b4pdir.StartsWith("file:"))
 				{
-					this.b4pdir = b4pdir.Remove(0,6);
+					this.b4pdir = (Path.DirectorySeparatorChar == '/' ? "/" : "") + b4pdir.Substring(5).TrimStart('\\', '/');
 					if (Environment.OSVersion.Platform != PlatformID.WinCE) cPPC="false";
 				}
 

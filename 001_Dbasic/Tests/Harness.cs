@@ -44,6 +44,37 @@ sealed class Shio : IDisposable
         P = (b4p)typeof(CEnhancedForm).GetField("b4p", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(Main);
     }
 
+    /// <summary>The loopback port of the tide server stand-in; http_proxy points the program at it,
+    /// and the browser stand-in is on PATH.</summary>
+    public static readonly int Port = FreePort();
+
+    static int FreePort()
+    {
+        System.Net.Sockets.TcpListener l = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+        l.Start();
+        int port = ((System.Net.IPEndPoint)l.LocalEndpoint).Port;
+        l.Stop();
+        Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" + port);
+        Environment.SetEnvironmentVariable("PATH", Path.GetFullPath(Path.Combine(Dir, "../../../../../stubs/browser")) + ":" + Environment.GetEnvironmentVariable("PATH"));
+        return port;
+    }
+
+    /// <summary>Starts the tide server stand-in; disposing it stops it.</summary>
+    public static IDisposable Server()
+    {
+        System.Diagnostics.Process p = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("mono", "TideServer.exe " + Port)
+        { UseShellExecute = false, RedirectStandardOutput = true, WorkingDirectory = Dir });
+        Assert.StartsWith("tide server stand-in", p.StandardOutput.ReadLine());
+        return new Stopper(p);
+    }
+
+    sealed class Stopper : IDisposable
+    {
+        readonly System.Diagnostics.Process p;
+        public Stopper(System.Diagnostics.Process p) { this.p = p; }
+        public void Dispose() { p.Kill(); p.WaitForExit(5000); }
+    }
+
     public static Form[] Forms() { lock (Application.OpenForms) return Application.OpenForms.Cast<Form>().ToArray(); }
 
     public static bool Until(Func<bool> condition, int seconds = 10)

@@ -3,24 +3,25 @@ Imports System.Threading
 
 Public Class HttpTests
     ''' <summary>Answers one request with its method, body and a header, then stops.</summary>
-    Private Shared Function Serve(ByRef url As String) As Thread
+    Private Shared Function Serve(ByRef url As String, ByRef listener As HttpListener) As Thread
         Dim port As Integer
         Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
         probe.Start() : port = CType(probe.LocalEndpoint, IPEndPoint).Port : probe.Stop()
         url = "http://127.0.0.1:" & port & "/echo"
-        Dim listener As New HttpListener()
+        listener = New HttpListener()
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         listener.Start()
+        Dim l As HttpListener = listener
         Dim t As New Thread(Sub()
-                                Dim ctx As HttpListenerContext = listener.GetContext()
+                                Dim ctx As HttpListenerContext = l.GetContext()
                                 Dim body As String = New StreamReader(ctx.Request.InputStream).ReadToEnd()
                                 Dim reply As Byte() = Encoding.UTF8.GetBytes(ctx.Request.HttpMethod & "|" & ctx.Request.ContentType & "|" & ctx.Request.Headers("X-Test") & "|" & body & "|ü")
+                                ctx.Response.KeepAlive = False
                                 ctx.Response.ContentType = "text/plain; charset=utf-8"
                                 ctx.Response.AddHeader("X-Reply", "yes")
                                 ctx.Response.ContentLength64 = reply.Length
                                 ctx.Response.OutputStream.Write(reply, 0, reply.Length)
                                 ctx.Response.Close()
-                                listener.Stop()
                             End Sub)
         t.Start()
         Return t
@@ -29,7 +30,8 @@ Public Class HttpTests
     <Fact>
     Public Sub GetReturnsBodyHeadersAndContentType()
         Dim url As String = Nothing
-        Dim t As Thread = Serve(url)
+        Dim listener As HttpListener = Nothing
+        Dim t As Thread = Serve(url, listener)
         Dim req As New HTTP.WebRequest(url)
         Assert.Equal(10000, req.TimeOut)
         req.TimeOut = 5000
@@ -43,12 +45,14 @@ Public Class HttpTests
         Assert.Equal("GET||one||ü", res.GetString())
         res.Close()
         Assert.True(t.Join(5000))
+        listener.Stop()
     End Sub
 
     <Fact>
     Public Sub PostSendsBodyThroughGetStream()
         Dim url As String = Nothing
-        Dim t As Thread = Serve(url)
+        Dim listener As HttpListener = Nothing
+        Dim t As Thread = Serve(url, listener)
         Dim req As New HTTP.WebRequest(url, 65001)
         req.Method = "POST"
         req.ContentType = "application/x-www-form-urlencoded"
@@ -60,6 +64,7 @@ Public Class HttpTests
         Assert.Equal("POST|application/x-www-form-urlencoded||a=1&b=2|ü", New StreamReader(res.GetStream()).ReadToEnd())
         res.Dispose()
         Assert.True(t.Join(5000))
+        listener.Stop()
     End Sub
 
     <Fact>

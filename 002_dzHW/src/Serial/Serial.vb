@@ -302,11 +302,28 @@ Public Class Serial
         Set(ByVal value As Boolean)
             If value Then
                 sp.Open()
+                ' Mono never raises DataReceived: there a watcher raises it while bytes wait to be read.
+                If Type.GetType("Mono.Runtime") IsNot Nothing Then
+                    Dim watcher As New System.Threading.Thread(AddressOf WatchInput)
+                    watcher.IsBackground = True
+                    watcher.Start()
+                End If
             Else
                 sp.Close()
             End If
         End Set
     End Property
+
+    Private Sub WatchInput()
+        Try
+            While sp.IsOpen
+                If sp.BytesToRead > 0 Then sp_DataReceived(sp, Nothing)
+                System.Threading.Thread.Sleep(20)
+            End While
+        Catch ex As Exception
+            ' The port was closed between two looks.
+        End Try
+    End Sub
 
     Public Property RTSEnable() As Boolean
         Get

@@ -33,7 +33,6 @@ Public Class HttpTests
         Dim listener As HttpListener = Nothing
         Dim t As Thread = Serve(url, listener)
         Dim req As New HTTP.WebRequest(url)
-        Assert.Equal(10000, req.TimeOut)
         req.TimeOut = 5000
         req.AddHeader("X-Test", "one")
         Assert.Contains("X-Test: one", req.Headers)

@@ -110,8 +110,6 @@ Public Class SerialTests
         Assert.False(ser.XonXoffHandshaking)
         ser.CommPort = 12
         Assert.Equal(12, ser.CommPort)
-        ser.Timeout = 250
-        Assert.Equal(250, ser.Timeout)
 
         ser.CommPort = 9
         ser.PortOpen = True

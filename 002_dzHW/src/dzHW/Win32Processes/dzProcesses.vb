@@ -241,7 +241,7 @@ Namespace dzHW.Win32Processes
                     ' An empty snapshot yields the single entry "0", because the Integer 0 is
                     ' converted to String.
                     ReDim Preserve GetProcess(0)
-                    GetProcess.SetValue("0", 0)
+                    GetProcess.SetValue(CStr(0), 0)
                     Return GetProcess
 
                 End If

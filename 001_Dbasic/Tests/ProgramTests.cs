@@ -124,6 +124,12 @@ public class ProgramTests : IDisposable
             Assert.True(days < 0.5 || days > 29.0, age);
             s.OnUi(() => { s.Get<CEnhancedListBox>("_lstlarge").SelectedIndex = 1; return null; });
             Assert.StartsWith("Moon age:\r\n14.", s.Get<CEnhancedLabel>("_labage").Text);
+            // The days, on the second line that the label's 25 pixels do not hold whole, are drawn.
+            using (Bitmap b = new Bitmap(70, 25))
+            {
+                s.OnUi(() => { s.Get<CEnhancedLabel>("_labage").DrawToBitmap(b, new Rectangle(0, 0, 70, 25)); return null; });
+                Assert.True(Enumerable.Range(0, 70).Any(x => Enumerable.Range(14, 11).Any(y => b.GetPixel(x, y).ToArgb() != Color.Black.ToArgb())), "days drawn");
+            }
         }
     }
 
@@ -161,6 +167,10 @@ public class ProgramTests : IDisposable
     {
         using (Shio s = new Shio())
         {
+            // After a modal dialog, as the reminder brings to every user, forms still open.
+            IAsyncResult r = s.Begin("_timerreg_tick");
+            Shio.Answer("OK");
+            s.Wait(r);
             s.Sub("_mnuabout_click");
             Assert.True(Shio.Until(() => s.Get<CEnhancedForm>("_frmabout").Visible));
             string text = s.Get<CEnhancedLabel>("_lababout").Text;

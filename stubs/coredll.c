@@ -606,14 +606,14 @@ int PostMessage(u32 hwnd, int msg, int wParam, int lParam)
 typedef struct { u32 hwnd; int index, value; } WindowLong;
 static WindowLong longs[1024]; static int nlongs;
 
-int GetWindowLongA(u32 hwnd, int index)
+int GetWindowLongW(u32 hwnd, int index)
 {
     if (!IsWindow(hwnd)) return 0;
     for (int i = 0; i < nlongs; i++) if (longs[i].hwnd == hwnd && longs[i].index == index) return longs[i].value;
     return 0;
 }
 
-int SetWindowLongA(u32 hwnd, int index, int value)
+int SetWindowLongW(u32 hwnd, int index, int value)
 {
     if (!IsWindow(hwnd)) return 0;
     for (int i = 0; i < nlongs; i++)
@@ -709,7 +709,11 @@ int CloseHandle(u32 h) { return h != 0; }
 
 /* ---------- device ---------- */
 
-typedef struct { unsigned char acLine, flag, percent, reserved; int lifeTime, fullLifeTime; } SPS;
+/* SYSTEM_POWER_STATUS_EX: the main battery, then the backup battery. */
+typedef struct {
+    unsigned char acLine, flag, percent, reserved1; int lifeTime, fullLifeTime;
+    unsigned char reserved2, backupFlag, backupPercent, reserved3; int backupLifeTime, backupFullLifeTime;
+} SPS;
 
 static int read_small(const char *dir, const char *name, char *out, int size)
 {
@@ -723,13 +727,16 @@ static int read_small(const char *dir, const char *name, char *out, int size)
     return ok;
 }
 
-int GetSystemPowerStatusEx(SPS *ps)
+/* Reads the power supply each time, so fUpdate makes no difference here. */
+int GetSystemPowerStatusEx(SPS *ps, int fUpdate)
 {
+    (void)fUpdate;
     const char *root = getenv("COREDLL_POWER_SUPPLY");
     DIR *d = opendir(root && *root ? root : "/sys/class/power_supply");
     struct dirent *e;
-    ps->acLine = 255; ps->flag = 255; ps->percent = 255; ps->reserved = 0;
-    ps->lifeTime = -1; ps->fullLifeTime = -1;
+    memset(ps, 0, sizeof *ps);
+    ps->acLine = 255; ps->flag = 255; ps->percent = 255; ps->backupFlag = 255; ps->backupPercent = 255;
+    ps->lifeTime = -1; ps->fullLifeTime = -1; ps->backupLifeTime = -1; ps->backupFullLifeTime = -1;
     while (d && (e = readdir(d))) {
         char dir[4096], type[64], text[64];
         if (e->d_name[0] == '.') continue;

@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Threading.Tasks
 
 Public Class BinaryFileTests
     <Fact>
@@ -68,5 +69,19 @@ Public Class BinaryFileTests
         Dim ro As New BinaryFile.BinaryFile(New MemoryStream(New Byte() {1}, False), True)
         Assert.Throws(Of NullReferenceException)(Sub() ro.WriteInt32(1))
         Assert.Equal(0, New BinaryFile.BinaryFile(New MemoryStream(), True).ReadBytes(New Byte(3) {}, 4))
+    End Sub
+
+    <Fact>
+    Public Sub EmbeddedDataCutShortEndsTheRead()
+        Dim target As String = Path.GetTempFileName()
+        For Each retrieve As Action(Of BinaryFile.BinaryFile) In {Sub(b) b.RetrieveFile(target), Sub(b) b.RetrieveImage()}
+            Dim b As New BinaryFile.BinaryFile(New MemoryStream(), False)
+            b.WriteInt64(100) : b.WriteBytes(New Byte() {1, 2, 3})
+            b.Position = 0
+            Dim t As Task = Task.Run(Sub() retrieve(b))
+            Assert.True(CType(t, IAsyncResult).AsyncWaitHandle.WaitOne(5000), "read ended")
+            Assert.IsType(Of EndOfStreamException)(t.Exception.InnerException)
+        Next
+        File.Delete(target)
     End Sub
 End Class

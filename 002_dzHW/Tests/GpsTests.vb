@@ -52,5 +52,11 @@ Public Class GpsTests
         Assert.Equal("", g.GPSBuffer)
         g.GPSStream(Gga)
         Assert.False(raised)
+        ' A sentence cut short fails once; the pair after it decodes.
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() g.GPSStream("$GPRMC,1,A" & vbCrLf))
+        g.GPSStream(Rmc & Gga)
+        Assert.True(raised)
+        Assert.Equal("123519", g.UTCTime)
+        Assert.Equal("", g.GPSBuffer)
     End Sub
 End Class

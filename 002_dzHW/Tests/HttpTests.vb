@@ -43,6 +43,7 @@ Public Class HttpTests
         Assert.Equal(res.ContentLength, CLng(Encoding.UTF8.GetByteCount("GET||one||ü")))
         Assert.Equal("GET||one||ü", res.GetString())
         res.Close()
+        req.Dispose()
         Assert.True(t.Join(5000))
         listener.Stop()
     End Sub
@@ -62,6 +63,7 @@ Public Class HttpTests
         res.Value = req.GetResponse()
         Assert.Equal("POST|application/x-www-form-urlencoded||a=1&b=2|ü", New StreamReader(res.GetStream()).ReadToEnd())
         res.Dispose()
+        req.Dispose()
         Assert.True(t.Join(5000))
         listener.Stop()
     End Sub

@@ -59,6 +59,31 @@ Public Class ListViewTests
     End Sub
 
     <Fact>
+    Public Sub QuotedFieldsCurrencySortAndAFailedLoad()
+        Dim frm As Form = Nothing
+        Dim lv As ListView.Listview = NewList(frm)
+        For Each column As String In {"Name", "Qty", "Note"}
+            lv.AddColumn(column, 60, 0, True)
+        Next
+        Dim money As String = Globalization.NumberFormatInfo.CurrentInfo.CurrencySymbol
+        Dim csv As String = Path.GetTempFileName()
+        File.WriteAllText(csv, "Name,Qty,Note" & vbCrLf & """fig""," & money & "10,""a """"big"""", one""" & vbCrLf & """x,y,z""," & money & "9,""last""" & vbCrLf)
+        lv.LoadCSV(csv, ","c, True, False)
+        Assert.Equal({"fig", money & "10", "a ""big"", one", "x,y,z", money & "9", "last"},
+                     {lv.Cellget("Name", 0), lv.Cellget("Qty", 0), lv.Cellget("Note", 0), lv.Cellget("Name", 1), lv.Cellget("Qty", 1), lv.Cellget("Note", 1)})
+        lv.TableSort("Qty ASC")
+        Assert.Equal("x,y,z", lv.Cellget("Name", 0))
+
+        ' A file that fails to load is closed again and the cursor is back to normal.
+        File.WriteAllText(csv, "")
+        Assert.Throws(Of NullReferenceException)(Sub() lv.LoadCSV(csv, ","c, True, True))
+        Assert.Equal(Cursors.Default, Cursor.Current)
+        File.Open(csv, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+        File.Delete(csv)
+        frm.Close()
+    End Sub
+
+    <Fact>
     Public Sub RowColoursCellsWidthsAndContextMenu()
         Dim frm As Form = Nothing
         Dim lv As ListView.Listview = NewList(frm)

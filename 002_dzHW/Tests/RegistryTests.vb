@@ -62,6 +62,10 @@ Public Class RegistryTests
         ' A short DWORD comes back as a single byte; a string without its null keeps its text.
         reg.SetBinaryValue("Software", "b", New Byte() {7})
         Assert.Throws(Of InvalidCastException)(Function() reg.GetString("Software", "b"))
-        Assert.Throws(Of OverflowException)(Sub() reg.SetDWordValue("Software", "n", -1))
+        ' A string another program stored without its null, and an empty list.
+        IO.File.AppendAllText(file, "V" & vbTab & "80000001\Software" & vbTab & "plain" & vbTab & "1" & vbTab & "41004200" & vbLf)
+        Assert.Equal("AB", reg.GetString("Software", "plain"))
+        reg.SetMultiStringValue("Software", "none", New String() {})
+        Assert.Empty(reg.GetStringsArray("Software", "none"))
     End Sub
 End Class

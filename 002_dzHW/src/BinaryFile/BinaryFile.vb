@@ -105,6 +105,8 @@ Namespace BinaryFile
                 Dim BytesRead As Integer = fs.Read(buffer, 0, Math.Min(4096, CInt(length)))
                 Dim nTotalWrite As Long = 0
                 While nTotalWrite < length
+                    ' A stream that ends before the stored length is reached can never fill it.
+                    If BytesRead = 0 Then Throw New EndOfStreamException()
                     nTotalWrite += BytesRead
                     fileStr.Write(buffer, 0, BytesRead)
                     BytesRead = fs.Read(buffer, 0, Math.Min(4096, CInt(length - nTotalWrite)))
@@ -123,22 +125,25 @@ Namespace BinaryFile
             Dim length As Long = br.ReadInt64
             Dim myBitMap As Bitmap = Nothing
             ' The length prefix sets the initial capacity, so the image bytes are copied without
-            ' regrowing the buffer.
-            Using ImageStream As New System.IO.MemoryStream(CInt(length))
-                Dim buffer(4095) As Byte
-                Dim BytesRead As Integer = fs.Read(buffer, 0, Math.Min(4096, CInt(length)))
-                Dim nTotalWrite As Long = 0
+            ' regrowing the buffer. The bitmap reads from this stream for as long as it lives, so
+            ' the stream is not disposed here.
+            Dim ImageStream As New System.IO.MemoryStream(CInt(length))
+            Dim buffer(4095) As Byte
+            Dim BytesRead As Integer = fs.Read(buffer, 0, Math.Min(4096, CInt(length)))
+            Dim nTotalWrite As Long = 0
 
-                While nTotalWrite < length
-                    nTotalWrite += BytesRead
-                    ImageStream.Write(buffer, 0, BytesRead)
-                    BytesRead = fs.Read(buffer, 0, Math.Min(4096, CInt(length - nTotalWrite)))
+            While nTotalWrite < length
+                If BytesRead = 0 Then Throw New EndOfStreamException()
+                nTotalWrite += BytesRead
+                ImageStream.Write(buffer, 0, BytesRead)
+                BytesRead = fs.Read(buffer, 0, Math.Min(4096, CInt(length - nTotalWrite)))
 
-                End While
+            End While
 
-                myBitMap = New Bitmap(ImageStream)
+            ' The bitmap is decoded from the start of the copied bytes.
+            ImageStream.Position = 0
+            myBitMap = New Bitmap(ImageStream)
 
-            End Using
 
             Return myBitMap
         End Function

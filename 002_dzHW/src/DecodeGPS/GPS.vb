@@ -130,6 +130,10 @@ Public Class GPS
     If Ipos > -1 AndAlso GPSBuffer.IndexOf(vbCrLf, Ipos) > -1 AndAlso
        (Jpos > -1 AndAlso GPSBuffer.IndexOf(vbCrLf, Jpos) > -1) Then
       Dim GPRMC As String = GPSBuffer.Substring(Ipos)
+      Dim GPGGA As String = GPSBuffer.Substring(Jpos)
+      ' The pair is taken out of the buffer before it is decoded, so a sentence with too few
+      ' fields fails only this once.
+      GPSBuffer = ""
       ' Split GPS Data by comma
       Dim GPSFields() As String = GPRMC.Split(sep)
       m_UTCTime = GPSFields(1)
@@ -165,14 +169,12 @@ Public Class GPS
         m_DecimalLon = 0.0
       End Try
       ' Do the GGA String
-      Dim GPGGA As String = GPSBuffer.Substring(Jpos)
       Dim GPSGGA() As String = GPGGA.Split(sep)
       m_NumberOfSatellites = GPSGGA(7)
       m_Altitude = GPSGGA(9)
       ' Handlers receive the eventObject array as sender, not the GPS instance, and Nothing as the
       ' event arguments.
       RaiseEvent GPSDecoded(eventObject, Nothing)
-      GPSBuffer = ""
     ElseIf GPSBuffer.Length > 1000 Then
       ' Once the buffer passes 1000 characters without a complete pair, all of it is discarded.
       GPSBuffer = ""

@@ -13,6 +13,7 @@ Public Class WebRequest
     Dim e As Encoding
     Private req As HttpWebRequest = Nothing
     Dim streamRequested As Boolean = False
+    Dim requestStream As Stream = Nothing
 
     'CodePage Informationen siehe:
     'http://msdn.microsoft.com/library/default.asp?url=/library/en-us/intl/unicode_63ub.asp
@@ -77,7 +78,8 @@ Public Class WebRequest
         streamRequested = True
         'Needed for sending large files. See: http://www.gotdotnet.com/Community/MessageBoard/Thread.aspx?id=315110
         req.AllowWriteStreamBuffering = True
-        Return req.GetRequestStream()
+        requestStream = req.GetRequestStream()
+        Return requestStream
     End Function
     ''' <summary>
     ''' This sets the process-wide default proxy through GlobalProxySelection, not the Proxy of this
@@ -149,7 +151,9 @@ Public Class WebRequest
 
    Public Sub Dispose() Implements System.IDisposable.Dispose
       If req IsNot Nothing Then
-         Dim str As System.IO.Stream = req.GetRequestStream
+         ' Only a stream that GetStream opened is closed; a GET request has none, and none can be
+         ' asked for once the response was obtained.
+         Dim str As System.IO.Stream = requestStream
          If str IsNot Nothing Then
             str.Close()
          End If

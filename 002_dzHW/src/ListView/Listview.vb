@@ -71,8 +71,8 @@ Namespace ListView
                     Dim myy As String = itemy.sortItem.SubItems(itemy.sortColumn).Text
                     If IsNumeric(myx) And IsNumeric(myy) Then
                         'numeric sorting
-                        Dim xd As Double = Convert.ToDouble(myx)
-                        Dim yd As Double = Convert.ToDouble(myy)
+                        Dim xd As Double = CDbl(myx)
+                        Dim yd As Double = CDbl(myy)
                         Dim res As Integer = 0
                         If xd > yd Then
                             res = 1
@@ -152,7 +152,7 @@ Namespace ListView
             Next
             Try
                 If selectnummer = 0 Or lvi.Index = -1 Then
-                    Dim j As Listview = CType(sender, Listview)
+                    Dim j As System.Windows.Forms.ListView = CType(sender, System.Windows.Forms.ListView)
                 End If
                RaiseEvent SelectionChanged(eventClickObject, Nothing)
             Catch ex As Exception
@@ -260,57 +260,67 @@ Namespace ListView
             Dim HT As Char = Chr(34)                            'Anführungszeichen
 
             CursorBusy(True)
-            If HeaderExist Then
-                Zeile = Lesen.ReadLine()
-                If CreateColumns Then
-                    MyFelder = Zeile.Split(Separator)
-                    For k = 0 To UBound(MyFelder)
-                        AddColumn(MyFelder(k), -3, 0, False)    '-3=Auto  0=Left  False=NoSort
-                    Next k
+            Try
+                If HeaderExist Then
+                    Zeile = Lesen.ReadLine()
+                    If CreateColumns Then
+                        MyFelder = Zeile.Split(Separator)
+                        For k = 0 To UBound(MyFelder)
+                            AddColumn(MyFelder(k), -3, 0, False)    '-3=Auto  0=Left  False=NoSort
+                        Next k
+                    End If
                 End If
-            End If
 
-            LV.BeginUpdate()
-            Do
-                Zeile = Lesen.ReadLine()
-                If Not Zeile Is Nothing Then
-                    MyFelder = Zeile.Split(Separator)
-                    ' MyFelderBack has one slot per split field, so merged fields leave trailing
-                    ' slots unset.
-                    Dim MyFelderBack(UBound(MyFelder)) As String
-                    k = 0
-                    Dim i As Integer = 0
-                    Do
-                        Pos = InStr(MyFelder(k), HT, CompareMethod.Text)
-                        ' Quote merging applies only with a comma separator. A field containing a
-                        ' quote is joined with the next field and every quote is removed, which
-                        ' rejoins one comma inside quotes. Example: a,"b,c",d splits into a / "b /
-                        ' c" / d and becomes a / b,c / d.
-                        If Pos = 0 Or Separator <> "," Then
-                            MyFelderBack(i) = MyFelder(k)       'Wenn kein " vorhanden => Übertragen
-                        Else
-                            'Sonst " entfernen und Comma der Spalte anhängen
-                            MyFelderBack(i) = Replace(MyFelder(k) & Separator & MyFelder(k + 1), HT, "")
+                LV.BeginUpdate()
+                Do
+                    Zeile = Lesen.ReadLine()
+                    If Not Zeile Is Nothing Then
+                        MyFelder = Zeile.Split(Separator)
+                        ' MyFelderBack has one slot per split field, so merged fields leave trailing
+                        ' slots unset.
+                        Dim MyFelderBack(UBound(MyFelder)) As String
+                        k = 0
+                        Dim i As Integer = 0
+                        Do
+                            Pos = InStr(MyFelder(k), HT, CompareMethod.Text)
+                            ' Quote merging applies only with a comma separator. A field starting
+                            ' with a quote is joined with the next fields until its quotes pair up,
+                            ' which rejoins the commas inside quotes; then the enclosing quotes are
+                            ' removed and a doubled quote becomes one, as SaveCSV writes them.
+                            ' Example: a,"b,c",d splits into a / "b / c" / d and becomes a / b,c / d.
+                            If Pos <> 1 Or Separator <> "," Then
+                                MyFelderBack(i) = MyFelder(k)       'Wenn kein " vorne => Übertragen
+                            Else
+                                'Sonst Felder bis zum schließenden " verbinden und " entfernen
+                                MyFelderBack(i) = MyFelder(k)
+                                While (Len(MyFelderBack(i)) - Len(Replace(MyFelderBack(i), HT, ""))) Mod 2 = 1 And k < UBound(MyFelder)
+                                    k += 1
+                                    MyFelderBack(i) &= Separator & MyFelder(k)
+                                End While
+                                MyFelderBack(i) = Replace(Mid(MyFelderBack(i), 2, Math.Max(0, Len(MyFelderBack(i)) - 2)), HT & HT, HT)
+                            End If
+                            i += 1
                             k += 1
-                        End If
-                        i += 1
-                        k += 1
-                    Loop Until k > UBound(MyFelder)
+                        Loop Until k > UBound(MyFelder)
 
-                    MyListView = LV.Items.Add(New ListViewItem(MyFelderBack(0)))
-                    ' Fields beyond the existing columns are not shown.
-                    For i = 1 To LV.Columns.Count - 1
-                        If i <= UBound(MyFelderBack) Then
-                            MyListView.SubItems.Add(MyFelderBack(i))
-                        End If
-                    Next
-                    MyListView = Nothing
-                End If
-            Loop Until Zeile Is Nothing
-            Lesen.Close()
-            ZeileEinfarben()
-            LV.EndUpdate()
-            CursorBusy(False)
+                        MyListView = LV.Items.Add(New ListViewItem(MyFelderBack(0)))
+                        ' Fields beyond the existing columns are not shown.
+                        For i = 1 To LV.Columns.Count - 1
+                            If i <= UBound(MyFelderBack) Then
+                                MyListView.SubItems.Add(MyFelderBack(i))
+                            End If
+                        Next
+                        MyListView = Nothing
+                    End If
+                Loop Until Zeile Is Nothing
+            Finally
+                ' A line that fails to load still closes the file, ends the list's update and
+                ' resets the cursor.
+                Lesen.Close()
+                ZeileEinfarben()
+                LV.EndUpdate()
+                CursorBusy(False)
+            End Try
         End Sub
 
         ''' <summary>

@@ -190,10 +190,10 @@ Public Class Registry
         Dim handle As UInt32 = Me.OpenSubKey(SubKey)
 
         result = RegCreateKeyEx(handle, NewSubKey, 0, Nothing, RegOptions.NonVolatile, 0, IntPtr.Zero, iResult, 0)
+        Close(handle)
         If result <> 0 Then
             Throw New ExternalException("An error occured creating the registry key.")
         End If
-        Close(handle)
         Close(iResult)
     End Sub
 
@@ -213,20 +213,26 @@ Public Class Registry
     End Function
 
     ''' <summary>
-    ''' Only opening or closing SubKey can throw; the result of RegDeleteKey is discarded.
-    ''' DeleteSubKey below makes the identical call.
+    ''' Throws when RegDeleteKey fails, after SubKey is closed. DeleteSubKey below makes the
+    ''' identical call.
     ''' </summary>
     Public Sub DeleteSubKeyTree(ByVal SubKey As String, ByVal RemoveKey As String)
         Dim handle As UInt32 = OpenSubKey(SubKey)
-        RegDeleteKey(handle, RemoveKey)
+        Dim result As Integer = RegDeleteKey(handle, RemoveKey)
         Close(handle)
+        If result <> 0 Then
+            Throw New Win32Exception(result, "Error deleting the registry key")
+        End If
 
     End Sub
 
     Public Sub DeleteSubKey(ByVal SubKey As String, ByVal RemoveKey As String)
         Dim handle As UInt32 = OpenSubKey(SubKey)
-        RegDeleteKey(handle, RemoveKey)
+        Dim result As Integer = RegDeleteKey(handle, RemoveKey)
         Close(handle)
+        If result <> 0 Then
+            Throw New Win32Exception(result, "Error deleting the registry key")
+        End If
     End Sub
 
     ''' <summary>
@@ -337,16 +343,17 @@ Public Class Registry
                 If dataLen < 4 Then Return bytes(0)
                 Return BitConverter.ToInt32(bytes, 0)
             Case RegistryValueKind.REG_SZ, RegistryValueKind.REG_EXPAND_SZ
-                ' String data is UTF-16 and includes its terminator. The text is cut at the first
-                ' null, so "AB" stored as 6 bytes returns "AB".
+                ' String data is UTF-16 and usually includes its terminator. The text is cut at the
+                ' first null, if any, so "AB" stored as 6 bytes or as 4 returns "AB".
                 Dim data As String = Encoding.Unicode.GetString(bytes, 0, dataLen)
-                Return data.Substring(0, data.IndexOf(ChrW(0)))
+                Return data.Split(ChrW(0))(0)
             Case RegistryValueKind.REG_MULTI_SZ
                 Dim data As String = Encoding.Unicode.GetString(bytes, 0, dataLen)
-                ' The list ends at the first double null and is then split on single nulls:
-                ' "a\0bc\0\0" gives {"a", "bc"}.
-                data = data.Substring(0, data.IndexOf((ChrW(0) & ChrW(0))))
-                Return data.Split(New Char() {ChrW(0)})
+                ' The list ends at the first double null, searched for character by character, and is
+                ' then split on single nulls: "a\0bc\0\0" gives {"a", "bc"}, and "\0" an empty list.
+                data = data & ChrW(0) & ChrW(0)
+                data = data.Substring(0, data.IndexOf(ChrW(0) & ChrW(0), StringComparison.Ordinal))
+                Return data.Split(New Char() {ChrW(0)}, StringSplitOptions.RemoveEmptyEntries)
             Case Else
                 Return Nothing
         End Select
@@ -364,7 +371,7 @@ Public Class Registry
         Dim result As Integer = RegQueryValueEx(handle, ValueName, 0, valueType, Nothing, dataLen)
         Close(handle)
         If result <> 0 Then
-            Throw New Win32Exception(GetLastWin32Error(), "Error retrieving value type")
+            Throw New Win32Exception(result, "Error retrieving value type")
         End If
 
         Return valueType.ToString
@@ -383,21 +390,21 @@ Public Class Registry
         Dim result As Integer = RegSetValueEx(handle, ValueName, 0, valueType, Data, dataLen)
         Close(handle)
         If result <> 0 Then
-            Throw New Win32Exception(GetLastWin32Error(), "Error writing to the RegistryKey")
+            Throw New Win32Exception(result, "Error writing to the RegistryKey")
         End If
     End Sub
 
     Public Sub SetDWordValue(ByVal SubKey As String, ByVal ValueName As String, ByVal Value As Int32)
         Dim valueType As RegistryValueKind = RegistryValueKind.REG_DWORD
-        ' Written as the four bytes of a UInt32. With VB's default overflow checks, a negative
-        ' Value throws OverflowException in this conversion.
-        Dim Data() As Byte = BitConverter.GetBytes(CType(Value, UInt32))
+        ' Written as its four bytes, so a negative Value is stored as the DWORD that GetInt reads
+        ' back as the same Int32.
+        Dim Data() As Byte = BitConverter.GetBytes(Value)
         Dim dataLen As Int32 = Data.Length
         Dim handle As UInt32 = OpenSubKey(SubKey)
         Dim result As Integer = RegSetValueEx(handle, ValueName, 0, valueType, Data, dataLen)
         Close(handle)
         If result <> 0 Then
-            Throw New Win32Exception(GetLastWin32Error(), "Error writing to the RegistryKey")
+            Throw New Win32Exception(result, "Error writing to the RegistryKey")
         End If
     End Sub
 
@@ -412,7 +419,7 @@ Public Class Registry
         Dim result As Integer = RegSetValueEx(handle, ValueName, 0, valueType, Data, dataLen)
         Close(handle)
         If result <> 0 Then
-            Throw New Win32Exception(GetLastWin32Error(), "Error writing to the RegistryKey")
+            Throw New Win32Exception(result, "Error writing to the RegistryKey")
         End If
     End Sub
 
@@ -437,7 +444,7 @@ Public Class Registry
         Dim result As Integer = RegSetValueEx(handle, ValueName, 0, valueType, Data, dataLen)
         Close(handle)
         If result <> 0 Then
-            Throw New Win32Exception(GetLastWin32Error(), "Error writing to the RegistryKey")
+            Throw New Win32Exception(result, "Error writing to the RegistryKey")
         End If
     End Sub
 

@@ -94,7 +94,7 @@ Public Class dzHW
     ''' <param name="nIndex">Offset of the item being changed.</param>
     ''' <param name="dwNewLong">The new value to be used for the item</param>
     ''' <returns>Returns the previous value if succesful or zero if failed</returns>
-    Private Declare Function dzSetWindowLong Lib "coredll.dll" Alias "SetWindowLongA" (ByVal hwnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As Integer) As Integer
+    Private Declare Function dzSetWindowLong Lib "coredll.dll" Alias "SetWindowLongW" (ByVal hwnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As Integer) As Integer
 
     ''' <summary>
     ''' Used to set a new window position.
@@ -115,7 +115,7 @@ Public Class dzHW
     ''' <param name="hwnd">Window Handle</param>
     ''' <param name="nIndex">Offset of the item to retrieve.</param>
     ''' <returns>Returns the value of the pointer at the specified offset. </returns>
-    Private Declare Function dzGetWindowLong Lib "coredll.dll" Alias "GetWindowLongA" (ByVal hwnd As IntPtr, ByVal nIndex As Integer) As Integer
+    Private Declare Function dzGetWindowLong Lib "coredll.dll" Alias "GetWindowLongW" (ByVal hwnd As IntPtr, ByVal nIndex As Integer) As Integer
 
     ''' <summary>
     ''' Returns the handle to the parent of the window provided.
@@ -343,9 +343,11 @@ Public Class dzHW
     ''' </summary>
     ''' <param name="ps">Address of a SYSTEM_POWER_STATUS_EX structure that receives power 
     '''status information.</param>
+    ''' <param name="fUpdate">True asks the driver for the latest information rather than
+    ''' what it cached.</param>
     ''' <returns>If the function succeeds, the return value is nonzero (TRUE).
     ''' If the function fails, the return value is zero (FALSE).</returns>
-    Private Declare Function GetSystemPowerStatus Lib "coredll.dll" Alias "GetSystemPowerStatusEx" (ByRef ps As SPS) As Boolean
+    Private Declare Function GetSystemPowerStatus Lib "coredll.dll" Alias "GetSystemPowerStatusEx" (ByRef ps As SPS, ByVal fUpdate As Boolean) As Boolean
 
     ''' <summary>
     ''' The FindWindow function retrieves a handle to the top-level window whose class name and window name match the specified strings. This function does not search child windows.
@@ -911,7 +913,7 @@ Public Class dzHW
             Dim b As Boolean
             ' The Boolean result is kept in b but not tested. An exception, such as a missing
             ' entry point, returns 0, the same value that means battery power.
-            b = GetSystemPowerStatus(ps)
+            b = GetSystemPowerStatus(ps, True)
             Return (ps.b1)
         Catch ex As Exception
             Return (0)
@@ -926,7 +928,7 @@ Public Class dzHW
         Try
             Dim ps As New SPS
             Dim b As Boolean
-            b = GetSystemPowerStatus(ps)
+            b = GetSystemPowerStatus(ps, True)
             ' An exception returns 0 here too, the same value as an empty battery.
             Return (ps.b3)
         Catch ex As Exception
@@ -969,12 +971,15 @@ Public Class dzHW
     <StructLayout(LayoutKind.Sequential)> _
     Protected Friend Structure SPS
         ''' <summary>
-        ''' The order and size of these fields set the offsets the native call fills: four single
-        ''' bytes, then two Integers. GetACLineStatus reads b1 and GetBatteryLifePercent reads b3,
-        ''' so reordering or resizing fields changes what those methods return.
+        ''' The order and size of these fields set the offsets the native call fills, those of
+        ''' SYSTEM_POWER_STATUS_EX: four single bytes, two Integers, four bytes and two Integers for
+        ''' the backup battery. GetACLineStatus reads b1 and GetBatteryLifePercent reads b3, so
+        ''' reordering or resizing fields changes what those methods return.
         ''' </summary>
         Public b1, b2, b3, b4 As Byte
         Public i1, i2 As Integer
+        Public b5, b6, b7, b8 As Byte
+        Public i3, i4 As Integer
     End Structure
 
     ''' <summary>

@@ -189,17 +189,17 @@ Namespace dzHW.Win32Processes
 
                 Do
 
-                    ReDim Preserve GetProcessByName(counter)
-
                     ' Each Process32Next call overwrites pData, so the entry is decoded again on
                     ' every pass.
                     pe = New dzPROCESSENTRY32(pData)
 
                     Dim processName As String = System.IO.Path.GetFileNameWithoutExtension(pe.Name)
 
-                    ' Comparison ignores case.
+                    ' Comparison ignores case. The array grows only for a match, so no match
+                    ' returns Nothing.
                     If 0 = String.Compare(processName, applicationName, True) Then
                         'Process gefunden
+                        ReDim Preserve GetProcessByName(counter)
                         GetProcessByName.SetValue(pe.th32ProcessID, counter)
 
                         counter += 1

@@ -2,6 +2,10 @@ using System;
 using System.Drawing;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
 using Dbasic.EnhancedControls;
 using Xunit;
 
@@ -42,6 +46,13 @@ public class OnlineTests : IDisposable
             Assert.Equal("720", s.Get<string>("var_imgwidth"));
             string[] seen = Enumerable.Range(0, 3).Select(i => { s.Sub("_buttnext_click"); return s.Get<string>("var_imgleft"); }).ToArray();
             Assert.Equal(new[] { "-240", "-480", "0" }, seen);
+            // A paged graph downloaded again for one day is shown from its start and pages within it.
+            s.Sub("_buttnext_click");
+            s.OnUi(() => s.Get<CEnhancedNumUpDown>("_numglen").Value = 1);
+            s.Wait(s.Begin("_imgbuttconnect_click"));
+            Assert.Equal("0", s.Get<string>("var_imgleft"));
+            s.Sub("_buttnext_click");
+            Assert.Equal("0", s.Get<string>("var_imgleft"));
 
             s.Sub("_buttud_click");
             Assert.True(Shio.Until(() => s.Get<CEnhancedForm>("_frmdetails").Visible));
@@ -107,6 +118,49 @@ public class OnlineTests : IDisposable
             Assert.Equal("47.6026", s.Get<string>("var_lat"));
             Assert.True(s.Get<CEnhancedImageButton>("_buttnext").Enabled);
         }
+    }
+
+    [Fact]
+    public void PictureCutOffMidwayStillLetsExitSaveTheSettings()
+    {
+        // Serves the graph page, then a picture that breaks off after its first bytes.
+        TcpListener server = new TcpListener(IPAddress.Loopback, Shio.Port);
+        server.Start();
+        new Thread(() =>
+        {
+            try
+            {
+                for (int n = 0; ; n++)
+                    using (TcpClient c = server.AcceptTcpClient())
+                    {
+                        StreamReader r = new StreamReader(c.GetStream());
+                        while (r.ReadLine() != "") { }
+                        byte[] head = Encoding.ASCII.GetBytes(n == 0 ? "HTTP/1.0 200 OK\r\nConnection: close\r\n\r\n<p><img src=\"p.png\" alt=\"\">" : "HTTP/1.1 200 OK\r\nTransfer-Encoding: chunked\r\n\r\n2000\r\n");
+                        c.GetStream().Write(head, 0, head.Length);
+                        if (n == 0) continue;
+                        c.GetStream().Write(new byte[5000], 0, 5000);
+                        Thread.Sleep(500);
+                        c.LingerState = new LingerOption(true, 0);
+                    }
+            }
+            catch (Exception) { } // the listener was stopped
+        }) { IsBackground = true }.Start();
+        try
+        {
+            using (Shio s = new Shio())
+            {
+                Pick(s, 6, new DateTime(2024, 3, 1));
+                IAsyncResult r = s.Begin("_imgbuttconnect_click");
+                Assert.StartsWith("An error occurred on sub _downloadfile.", Shio.Answer("Yes"));
+                Assert.Equal("Connection error or device is offline.", Shio.Answer("OK"));
+                s.Wait(r);
+                s.Main.BeginInvoke((Action)(() => s.Main.Close()));
+                Assert.Equal("Sure to close Shio?", Shio.Answer("Yes"));
+                Assert.True(s.Ended(), "program ended");
+            }
+            Assert.Equal(30, File.ReadAllLines(Path.Combine(Shio.Dir, "shio.ini")).Length);
+        }
+        finally { server.Stop(); }
     }
 
     [Fact]

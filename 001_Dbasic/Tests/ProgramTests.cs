@@ -25,7 +25,8 @@ public class ProgramTests : IDisposable
             Assert.Equal(9, s.Get<CEnhancedTable>("_tblsite").dataTable.Rows.Count);
             Assert.Equal("Anchorage, Alaska", s.Get<CEnhancedTable>("_tblsite").GetCell("Site", 0, true));
             Assert.Equal(30, s.Get<System.Collections.ArrayList>("_ilphase").Count);
-            Assert.Equal(DateTime.Now.ToString("zzz").Replace(":", "."), s.Get<CEnhancedTextBox>("_txtzt").Text);
+            // The zone's offset in hours, also in a half-hour zone such as test.sh's.
+            Assert.Equal(TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now).TotalHours, double.Parse(s.Get<CEnhancedTextBox>("_txtzt").Text, System.Globalization.CultureInfo.InvariantCulture));
             Assert.False(s.Get<CEnhancedImageButton>("_buttnext").Enabled);
             Assert.True(s.Get<CEnhancedTimer>("_timerreg").Enabled);
             Assert.True(s.Get<CEnhancedTimer>("_timerbanner").Enabled);

@@ -294,6 +294,8 @@ using System;
 					// Graph width in pixels, 240 per day of range. Example: 3 days gives 720. The
 					// paging code relies on this multiple of 240.
 					var_imgwidth = ((var_glen == "" ? 0d : double.Parse(var_glen, cul)) * 240d).ToString(cul);
+					// The new graph is shown from its start, so paging wraps within its width.
+					var_imgleft = "0";
 					var_cdate = _calendar.Value.Ticks.ToString(cul);
 					htControls.Remove("_response");
 					_response = new HTTP.WebResponse();
@@ -703,11 +705,11 @@ using System;
 		{
 			try
 			{
-						// "zzz" gives something like "+09:00". Replacing ":" with "." turns it
-						// into "+09.00", which parses as 9 hours. Afterwards the format is put
-						// back for other users of timeFormat.
+						// The offset from UTC in hours, written like "zzz" with a point: "+09.00"
+						// for +09:00 and "+05.50" for +05:30, which parse as 9 and 5.5 hours.
+						// Afterwards the format is put back for other users of timeFormat.
 						timeFormat = ("zzz".Replace("M","m")).Replace("S","s").Replace("T","t");
-						var_zt=DateTime.Now.ToString(timeFormat, cul).Replace(":",".");
+						var_zt=TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now).TotalHours.ToString("+00.00;-00.00", cul);
 						timeFormat = ("HH:mm:ss".Replace("M","m")).Replace("S","s").Replace("T","t");
 						return var_zt;
 			}
@@ -1334,6 +1336,13 @@ Other.SubString(var_banner,0,1);
 			}
 			catch (Exception ex)
 			{
+				// A download cut off midway still closes the file and the response.
+				if (htStreams.Contains("c1"))
+				{
+					((IStream)htStreams["c1"]).Close();
+					htStreams.Remove("c1");
+				}
+				_response.Close();
 				ShowError(ex,"_downloadfile");
 				return "";
 			}

@@ -144,7 +144,6 @@ Namespace BinaryFile
             ImageStream.Position = 0
             myBitMap = New Bitmap(ImageStream)
 
-
             Return myBitMap
         End Function
 

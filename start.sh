@@ -11,5 +11,5 @@ port="${TIDE_PORT:-8642}"
 mono "$here/stubs/TideServer/bin/Debug/net48/TideServer.exe" "$port" &
 server=$!
 trap 'kill $server 2>/dev/null || true' EXIT
-cd "$here/001_Dbasic/src/bin/Debug/net48"
+cd "$here/Dbasic/src/bin/Debug/net48"
 PATH="$here/stubs/browser:$PATH" http_proxy="http://127.0.0.1:$port" MONO_IOMAP=all mono shio.exe "$@"

@@ -11,7 +11,7 @@ bash install.sh
 dotnet build all.slnx -nologo -v q
 runner="$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 passed=0; failed=0; rc=0
-for dll in 002_dzHW/Tests/bin/Debug/net48/LibTests.dll 001_Dbasic/Tests/bin/Debug/net48/ProgramTests.dll; do
+for dll in dzHW/Tests/bin/Debug/net48/LibTests.dll Dbasic/Tests/bin/Debug/net48/ProgramTests.dll; do
   log=$(mktemp)
   # A half-hour time zone, so the program's zone setting is checked where minutes count.
   (cd "$(dirname "$dll")" && TZ=Asia/Kolkata LD_PRELOAD="$PWD/libptymodem.so" MONO_IOMAP=all timeout 1200 mono "$runner" "$(basename "$dll")" -parallel none -noshadow) 2>&1 | tee "$log" || rc=1

@@ -713,7 +713,7 @@ int CloseHandle(u32 h) { return h != 0; }
 typedef struct {
     unsigned char acLine, flag, percent, reserved1; int lifeTime, fullLifeTime;
     unsigned char reserved2, backupFlag, backupPercent, reserved3; int backupLifeTime, backupFullLifeTime;
-} SPS;
+} SYSTEM_POWER_STATUS_EX;
 
 static int read_small(const char *dir, const char *name, char *out, int size)
 {
@@ -728,7 +728,7 @@ static int read_small(const char *dir, const char *name, char *out, int size)
 }
 
 /* Reads the power supply each time, so fUpdate makes no difference here. */
-int GetSystemPowerStatusEx(SPS *ps, int fUpdate)
+int GetSystemPowerStatusEx(SYSTEM_POWER_STATUS_EX *ps, int fUpdate)
 {
     (void)fUpdate;
     const char *root = getenv("COREDLL_POWER_SUPPLY");

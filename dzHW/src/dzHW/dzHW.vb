@@ -347,7 +347,7 @@ Public Class dzHW
     ''' what it cached.</param>
     ''' <returns>If the function succeeds, the return value is nonzero (TRUE).
     ''' If the function fails, the return value is zero (FALSE).</returns>
-    Private Declare Function GetSystemPowerStatus Lib "coredll.dll" Alias "GetSystemPowerStatusEx" (ByRef ps As SPS, ByVal fUpdate As Boolean) As Boolean
+    Private Declare Function GetSystemPowerStatus Lib "coredll.dll" Alias "GetSystemPowerStatusEx" (ByRef ps As SYSTEM_POWER_STATUS_EX, ByVal fUpdate As Boolean) As Boolean
 
     ''' <summary>
     ''' The FindWindow function retrieves a handle to the top-level window whose class name and window name match the specified strings. This function does not search child windows.
@@ -376,10 +376,9 @@ Public Class dzHW
 
     Private Function LoadAssembly(ByVal AssemblyName As String) As Boolean
         Try
-            Dim MyGPSAssembly As System.Reflection.Assembly
             ' Any failure while loading, such as a missing file or a bad image, returns False. The
             ' loaded assembly is not kept.
-            MyGPSAssembly = System.Reflection.Assembly.LoadFrom(AssemblyName)
+            System.Reflection.Assembly.LoadFrom(AssemblyName)
             Return (True)
         Catch ex As Exception
             Return (False)
@@ -464,7 +463,7 @@ Public Class dzHW
     ''' <param name="ProcessName">The Process Name if letters should be capitalized.</param>
     ''' <returns>Returns the Process Handle if the ProcessName is valid a zero value is returned.</returns>
     Public Shared Function GetProcessHandle(ByVal ProcessName As String) As Integer
-        Return (Win32Processes.dzProcesses.GetProcessHandler(ProcessName))
+        Return (Win32Processes.dzProcesses.GetProcessID(ProcessName))
     End Function
 
     ''' <summary>
@@ -482,10 +481,10 @@ Public Class dzHW
     ''' <returns>Returns True if the process is successfully terminated. False if the process
     ''' could not be terminated.</returns>
     Public Function KillProcess(ByVal ProcessName As String) As Boolean
-        ' The handle is looked up by name first, so ProcessName follows the same casing rule as
-        ' GetProcessHandle. The value found is passed to Kill as returned.
-        Dim i As Integer = Win32Processes.dzProcesses.GetProcessHandler(ProcessName)
-        Return (Win32Processes.dzProcesses.Kill(i))
+        ' The process ID is looked up by name first, so ProcessName follows the same casing rule
+        ' as GetProcessHandle. The value found is passed to Kill as returned.
+        Dim processID As Integer = Win32Processes.dzProcesses.GetProcessID(ProcessName)
+        Return (Win32Processes.dzProcesses.Kill(processID))
     End Function
 
     ''' <summary>
@@ -593,9 +592,9 @@ Public Class dzHW
     ''' <returns>Returns a nonzero value if successful. Otherwise you want to call GET_LAST_ERROR 
     ''' to get the error code return.</returns>
     Public Function SetWindowText(ByVal hWnd As Integer, ByVal WindowText As String) As String
-        Dim myStr As New IntPtr(hWnd)
+        Dim myHwnd As New IntPtr(hWnd)
         ' WindowText.Length is passed as the character count, so WindowText must not be Nothing.
-        Return (dzSetWindowText(myStr, WindowText, WindowText.Length))
+        Return (dzSetWindowText(myHwnd, WindowText, WindowText.Length))
     End Function
 
     ''' <summary>
@@ -649,12 +648,10 @@ Public Class dzHW
     ''' <returns>Returns True if successful, False if not.</returns>
     Public Function PostMessage(ByVal hWnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
         Dim myHwnd As New IntPtr(hWnd)
-        Dim b As Boolean
         Try
             ' An exception from the call, such as a missing entry point, returns False, the same
             ' value as a failed post.
-            b = dzPostMessage(myHwnd, wMsg, wParam, lParam)
-            Return (b)
+            Return (dzPostMessage(myHwnd, wMsg, wParam, lParam))
         Catch ex As Exception
             Return (False)
         End Try
@@ -693,8 +690,8 @@ Public Class dzHW
         Dim ret(4) As Integer
 
         Dim myRect As New RECT
-        ' Retour is not tested, so an array is returned even when the call fails.
-        Dim Retour As Integer = dzGetWindowRect(myHwnd, myRect)
+        ' The result is not tested, so an array is returned even when the call fails.
+        dzGetWindowRect(myHwnd, myRect)
 
         ret(0) = myRect.Left
         ret(1) = myRect.Top
@@ -712,11 +709,10 @@ Public Class dzHW
     ''' <returns>Returns True if the window can be put in the foreground.</returns>
     Public Function BringWindowToFront(ByVal WindowName As String) As Boolean
         Try
-            Dim myHwndStr As String = Nothing
             ' A null class name makes FindWindow match on the title alone, so WindowName must
             ' equal the title exactly. A zero handle returns False without calling
             ' SetForegroundWindow.
-            Dim myHwnd As IntPtr = FindWindow(myHwndStr, WindowName)
+            Dim myHwnd As IntPtr = FindWindow(Nothing, WindowName)
             If myHwnd.Equals(IntPtr.Zero) Then
                 Return (False)
             Else
@@ -734,10 +730,9 @@ Public Class dzHW
     ''' <returns>Returns True if successful, false if not</returns>
     Public Function BringWindowToFrontC(ByVal ClassName As String) As Boolean
         Try
-            Dim myHwndStr As String = Nothing
             ' A null window name matches any title. When several windows share the class, only the
             ' one FindWindow returns is brought forward.
-            Dim myHwnd As IntPtr = FindWindow(ClassName, myHwndStr)
+            Dim myHwnd As IntPtr = FindWindow(ClassName, Nothing)
             If myHwnd.Equals(IntPtr.Zero) Then
                 Return (False)
             Else
@@ -759,14 +754,13 @@ Public Class dzHW
     ''' <param name="lParam">Specifies additional message-dependent information.</param>
     ''' <returns>Returns True if successful, false if not.</returns>
     Public Function PostMessageToWindow(ByVal WindowName As String, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-        Dim myHwndStr As String = Nothing
         Dim myHwnd As IntPtr
         Try
 
             ' Finds the window by exact title only. When several windows share that title, only
             ' one receives the message. The call returns once the message is queued and does not
             ' wait for it to be handled.
-            myHwnd = FindWindow(myHwndStr, WindowName)
+            myHwnd = FindWindow(Nothing, WindowName)
             If myHwnd.Equals(IntPtr.Zero) Then
                 Return (False)
             Else
@@ -788,13 +782,12 @@ Public Class dzHW
     ''' <param name="lParam">Specifies additional message-dependent information.</param>
     ''' <returns>Returns True if successful, False if not</returns>
     Public Function PostMessageToWindowC(ByVal ClassName As String, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-        Dim myHwndStr As String = Nothing
         Dim myHwnd As IntPtr
         Try
 
             ' Finds the window by class only. When several windows share the class, only the one
             ' FindWindow returns receives the message.
-            myHwnd = FindWindow(ClassName, myHwndStr)
+            myHwnd = FindWindow(ClassName, Nothing)
             If myHwnd.Equals(IntPtr.Zero) Then
                 Return (False)
             Else
@@ -909,12 +902,11 @@ Public Class dzHW
     ''' <returns>Zero if on battery power. 1 if on AC line. Else 255 for unknown.</returns>
     Public Function GetACLineStatus() As Integer
         Try
-            Dim ps As New SPS
-            Dim b As Boolean
-            ' The Boolean result is kept in b but not tested. An exception, such as a missing
-            ' entry point, returns 0, the same value that means battery power.
-            b = GetSystemPowerStatus(ps, True)
-            Return (ps.b1)
+            Dim ps As New SYSTEM_POWER_STATUS_EX
+            ' The Boolean result is not tested. An exception, such as a missing entry point,
+            ' returns 0, the same value that means battery power.
+            GetSystemPowerStatus(ps, True)
+            Return (ps.ACLineStatus)
         Catch ex As Exception
             Return (0)
         End Try
@@ -926,11 +918,10 @@ Public Class dzHW
     ''' <returns>Percentage Remaining.</returns>
     Public Function GetBatteryLifePercent() As Integer
         Try
-            Dim ps As New SPS
-            Dim b As Boolean
-            b = GetSystemPowerStatus(ps, True)
+            Dim ps As New SYSTEM_POWER_STATUS_EX
+            GetSystemPowerStatus(ps, True)
             ' An exception returns 0 here too, the same value as an empty battery.
-            Return (ps.b3)
+            Return (ps.BatteryLifePercent)
         Catch ex As Exception
             Return (0)
         End Try
@@ -969,17 +960,17 @@ Public Class dzHW
     End Structure
 
     <StructLayout(LayoutKind.Sequential)> _
-    Protected Friend Structure SPS
+    Protected Friend Structure SYSTEM_POWER_STATUS_EX
         ''' <summary>
-        ''' The order and size of these fields set the offsets the native call fills, those of
-        ''' SYSTEM_POWER_STATUS_EX: four single bytes, two Integers, four bytes and two Integers for
-        ''' the backup battery. GetACLineStatus reads b1 and GetBatteryLifePercent reads b3, so
-        ''' reordering or resizing fields changes what those methods return.
+        ''' The order and size of these fields set the offsets the native call fills: four single
+        ''' bytes, two Integers, four bytes and two Integers for the backup battery. GetACLineStatus
+        ''' reads ACLineStatus and GetBatteryLifePercent reads BatteryLifePercent, so reordering or
+        ''' resizing fields changes what those methods return.
         ''' </summary>
-        Public b1, b2, b3, b4 As Byte
-        Public i1, i2 As Integer
-        Public b5, b6, b7, b8 As Byte
-        Public i3, i4 As Integer
+        Public ACLineStatus, BatteryFlag, BatteryLifePercent, Reserved1 As Byte
+        Public BatteryLifeTime, BatteryFullLifeTime As Integer
+        Public Reserved2, BackupBatteryFlag, BackupBatteryLifePercent, Reserved3 As Byte
+        Public BackupBatteryLifeTime, BackupBatteryFullLifeTime As Integer
     End Structure
 
     ''' <summary>

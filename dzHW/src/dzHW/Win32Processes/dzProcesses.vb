@@ -80,7 +80,7 @@ Namespace dzHW.Win32Processes
         Protected Friend Shared Function Kill(ByVal uiProcessId As Integer) As Boolean
             ' When the process cannot be opened or terminated, the result is False. The handle is
             ' closed in either case.
-            Dim Handle As IntPtr = dzProcesses.OpenProcess(PROCESS_KILLRIGHTS, False, CInt(uiProcessId))
+            Dim Handle As IntPtr = dzProcesses.OpenProcess(PROCESS_KILLRIGHTS, False, uiProcessId)
             Kill = dzProcesses.KillProcess(Handle)
             dzProcesses.CloseHandle(Handle)
         End Function
@@ -275,7 +275,7 @@ Namespace dzHW.Win32Processes
         ''' Returns the ID of the first process whose name matches, ignoring case and extension, or
         ''' 0 when none matches.
         ''' </summary>
-        Protected Friend Shared Function GetProcessHandler(ByVal applicationName As String) As Integer
+        Protected Friend Shared Function GetProcessID(ByVal applicationName As String) As Integer
             applicationName = System.IO.Path.GetFileNameWithoutExtension(applicationName)
             Dim hSnapShot As IntPtr = IntPtr.Zero
 
@@ -374,7 +374,7 @@ Namespace dzHW.Win32Processes
                 Me.th32ModuleID = GetUInt(aData, ModuleIDOffset)
                 Me.cntThreads = GetUInt(aData, ThreadsOffset)
                 Me.th32ParentProcessID = GetUInt(aData, ParentProcessIDOffset)
-                Me.pcPriClassBase = Convert.ToInt32(GetUInt(aData, PriClassBaseOffset))
+                Me.pcPriClassBase = GetUInt(aData, PriClassBaseOffset)
                 Me.dwFlags = GetUInt(aData, dwFlagsOffset)
                 ' GetString takes a length in bytes, so 260 bytes decode to 130 characters.
                 Me.szExeFile = GetString(aData, ExeFileOffset, MAX_PATH)

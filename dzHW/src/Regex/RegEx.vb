@@ -6,18 +6,14 @@ Namespace Regex
         Public Sub New(ByVal Pattern As String)
             reg = New System.Text.RegularExpressions.Regex(Pattern)
         End Sub
-        ''' <summary>
-        ''' 1 and 2 are the values of RegexOptions.IgnoreCase and RegexOptions.Multiline, so setting
-        ''' both flags gives 3.
-        ''' </summary>
         Public Sub New(ByVal Pattern As String, ByVal IgnoreCase As Boolean, ByVal Multiline As Boolean)
             Dim vic As Integer = 0
             Dim vml As Integer = 0
             If IgnoreCase Then
-                vic = 1
+                vic = RegexOptions.IgnoreCase
             End If
             If Multiline Then
-                vml = 2
+                vml = RegexOptions.Multiline
             End If
             reg = New System.Text.RegularExpressions.Regex(Pattern, vic Or vml)
         End Sub

@@ -162,7 +162,7 @@ Public Class Serial
     ''' </summary>
     Public Property CTSHandshaking() As Boolean
         Get
-            Return CBool(sp.Handshake = IO.Ports.Handshake.RequestToSend)
+            Return sp.Handshake = IO.Ports.Handshake.RequestToSend
         End Get
         Set(ByVal value As Boolean)
             If value Then
@@ -239,9 +239,8 @@ Public Class Serial
 
     Public Property StopBits() As Single
         Get
-            ' StopBits value 0 is StopBits.None. Every setting other than None, One and
-            ' OnePointFive reports 2.
-            If sp.StopBits = 0 Then
+            ' Every setting other than None, One and OnePointFive reports 2.
+            If sp.StopBits = IO.Ports.StopBits.None Then
                 Return 0
             ElseIf sp.StopBits = IO.Ports.StopBits.One Then
                 Return 1
@@ -279,7 +278,7 @@ Public Class Serial
 
     Public Property XonXoffHandshaking() As Boolean
         Get
-            Return CBool(sp.Handshake = IO.Ports.Handshake.XOnXOff)
+            Return sp.Handshake = IO.Ports.Handshake.XOnXOff
         End Get
         Set(ByVal value As Boolean)
             If value Then

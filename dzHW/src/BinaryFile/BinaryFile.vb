@@ -123,7 +123,6 @@ Namespace BinaryFile
         ''' </summary>
         Public Function RetrieveImage() As Bitmap
             Dim length As Long = br.ReadInt64
-            Dim myBitMap As Bitmap = Nothing
             ' The length prefix sets the initial capacity, so the image bytes are copied without
             ' regrowing the buffer. The bitmap reads from this stream for as long as it lives, so
             ' the stream is not disposed here.
@@ -142,9 +141,7 @@ Namespace BinaryFile
 
             ' The bitmap is decoded from the start of the copied bytes.
             ImageStream.Position = 0
-            myBitMap = New Bitmap(ImageStream)
-
-            Return myBitMap
+            Return New Bitmap(ImageStream)
         End Function
 
 #End Region

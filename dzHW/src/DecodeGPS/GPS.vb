@@ -30,8 +30,7 @@ Public Class GPS
   Public Function StrSplit(ByVal RawString As String,
                     ByVal Separators As String) As String()
     ' Each character of Separators splits on its own, so ",*" splits on both commas and asterisks.
-    Dim Result() As String = RawString.Split(Separators.ToCharArray)
-    Return Result
+    Return RawString.Split(Separators.ToCharArray)
   End Function
 
   Public ReadOnly Property DLLVersion() As Double

@@ -153,9 +153,8 @@ Public Class WebRequest
       If req IsNot Nothing Then
          ' Only a stream that GetStream opened is closed; a GET request has none, and none can be
          ' asked for once the response was obtained.
-         Dim str As System.IO.Stream = requestStream
-         If str IsNot Nothing Then
-            str.Close()
+         If requestStream IsNot Nothing Then
+            requestStream.Close()
          End If
          req = Nothing
       End If

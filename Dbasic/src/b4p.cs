@@ -54,7 +54,7 @@ using System;
 				/// Treats "" and "0" as equal, because the string-based numbers here use both for
 				/// zero. Otherwise it compares strings exactly.
 				/// </summary>
-				public bool CompareEqual(string rSide,string lSide)
+				public bool CompareEqual(string lSide,string rSide)
 				{
 					if (((lSide == "" && rSide == "0") 
 						|| (lSide == "0" && rSide == ""  ))) 
@@ -1009,7 +1009,7 @@ using System;
 		{
 			try
 			{
-						_reg.RootKey(2147483649u);
+						_reg.RootKey(Registry.Registry.rtCurrentUser);
 						_reg.CreateSubKey("",var_regkey);
 						_reg.SetStringValue(var_regkey,"Path",b4pdir + (@"\shio.exe"+""));
 						return "";

@@ -151,9 +151,6 @@ Namespace ListView
                 End If
             Next
             Try
-                If selectnummer = 0 Or lvi.Index = -1 Then
-                    Dim j As System.Windows.Forms.ListView = CType(sender, System.Windows.Forms.ListView)
-                End If
                RaiseEvent SelectionChanged(eventClickObject, Nothing)
             Catch ex As Exception
             End Try

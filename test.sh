@@ -13,8 +13,10 @@ runner="$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: //')xunit.runn
 passed=0; failed=0; rc=0
 for dll in dzHW/Tests/bin/Debug/net48/LibTests.dll Dbasic/Tests/bin/Debug/net48/ProgramTests.dll; do
   log=$(mktemp)
-  # A half-hour time zone, so the program's zone setting is checked where minutes count.
-  (cd "$(dirname "$dll")" && TZ=Asia/Kolkata LD_PRELOAD="$PWD/libptymodem.so" MONO_IOMAP=all timeout 1200 mono "$runner" "$(basename "$dll")" -parallel none -noshadow) 2>&1 | tee "$log" || rc=1
+  # A half-hour time zone, so the program's zone setting is checked where minutes count. The tests
+  # run in the runner's own AppDomain: unloading one of their own after them can deadlock Mono when
+  # a timer fires meanwhile.
+  (cd "$(dirname "$dll")" && TZ=Asia/Kolkata LD_PRELOAD="$PWD/libptymodem.so" MONO_IOMAP=all timeout 1200 mono "$runner" "$(basename "$dll")" -parallel none -noshadow -noappdomain) 2>&1 | tee "$log" || rc=1
   sum=$(grep -E "Total: [0-9]+" "$log" | tail -n 1)
   [ -n "$sum" ] || { rc=1; sum="Total: 0, Errors: 1, Failed: 0, Skipped: 0"; }
   total=$(echo "$sum" | sed -E 's/.*Total: ([0-9]+).*/\1/')

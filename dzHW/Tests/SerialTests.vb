@@ -45,8 +45,8 @@ Public Class SerialTests
         Dim events As Integer = 0
         Dim sender As Object = Nothing
         AddHandler ser.OnCom, Sub(s, e)
-                                  Interlocked.Increment(events)
                                   sender = s
+                                  Interlocked.Increment(events)
                               End Sub
         Assert.False(ser.PortOpen)
         ser.PortOpen = True

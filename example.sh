@@ -4,7 +4,7 @@
 # DISPLAY. No arguments lists the commands.
 set -e
 here="$(cd "$(dirname "$0")" && pwd)"
-[ -n "$DISPLAY" ] || exec xvfb-run -a -s "-screen 0 1024x768x24" bash "$0" "$@"
+[ -n "$DISPLAY" ] || exec xvfb-run -a -s "-screen 0 1024x768x24 -noreset" bash "$0" "$@"
 bash "$here/install.sh" >/dev/null
 dotnet build "$here/dzHW/example/Example.vbproj" -nologo -v q >/dev/null
 cd "$here/dzHW/example/bin/Debug/net48"

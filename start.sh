@@ -4,7 +4,7 @@
 # PATH. Under xvfb-run when there is no DISPLAY. The tide server stops when the program ends.
 set -e
 here="$(cd "$(dirname "$0")" && pwd)"
-[ -n "$DISPLAY" ] || exec xvfb-run -a -s "-screen 0 1024x768x24" bash "$0" "$@"
+[ -n "$DISPLAY" ] || exec xvfb-run -a -s "-screen 0 1024x768x24 -noreset" bash "$0" "$@"
 bash "$here/install.sh" >/dev/null
 dotnet build "$here/all.slnx" -nologo -v q >/dev/null
 port="${TIDE_PORT:-8642}"

@@ -5,7 +5,7 @@ set -e
 cd "$(dirname "$0")"
 if [ -z "$DISPLAY" ]; then
   bash install.sh
-  exec xvfb-run -a -s "-screen 0 1024x768x24" bash "$0" "$@"
+  exec xvfb-run -a -s "-screen 0 1024x768x24 -noreset" bash "$0" "$@"
 fi
 bash install.sh
 dotnet build all.slnx -nologo -v q
